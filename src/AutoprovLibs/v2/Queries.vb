@@ -42,8 +42,9 @@ Public Class Queries
 
             Dim whereString As New ArrayList
             ' The argument may be either the scheme GUID or a phone ID, so both columns are
-            ' compared with the same escaped value.
-            whereString.Add($"GUID='{SqlValue(phoneId)}' OR phoneId='{SqlValue(phoneId)}'")
+            ' compared with the same escaped value, in parentheses so that the filters below hold
+            ' for either.
+            whereString.Add($"(GUID='{SqlValue(phoneId)}' OR phoneId='{SqlValue(phoneId)}')")
 
             If mustBeActive Then whereString.Add("active=1")
             If mustBeNotDeleted Then whereString.Add("deleted=0")
