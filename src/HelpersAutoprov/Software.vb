@@ -36,19 +36,19 @@ Public Class Software
                                        license As XLicense.Lic, fetchUrlSequence As AutoprovConsts.fetchUrlSequence, checkExeName As String, licenseValidation As Boolean,
                                        salt As String, skipSIPUserInfo As Boolean, suppressUserPWD As Boolean, isACSCompiler As Boolean, reserved1 As String, reserved2 As String,
                                        isFromRequestURL As Boolean, moreParams As String) As Byte()
-        Dim sb As New Text.StringBuilder
-        sb.AppendLine($"\Scheme\GUID={schemeGUID}")
-        sb.AppendLine($"\Scheme\BrandID={brandID}")
-        sb.AppendLine($"\Scheme\FetchUrlSequence={CInt(fetchUrlSequence)}")
-        sb.AppendLine($"\CompilerValue\CheckExeName={checkExeName}")
-        sb.AppendLine($"\CompilerValue\LicenseValidation\Enabled={If(licenseValidation, 1, 0)}")
-        sb.AppendLine($"\WebApp\ParamSalt={salt}")
-        sb.AppendLine($"\CompilerValue\SkipSIPUserDatainFetchURL={If(skipSIPUserInfo, 1, 0)}")
-        sb.AppendLine($"\CompilerValue\SkipSIPUserPWDinFetchURL={If(suppressUserPWD, 1, 0)}")
-        sb.AppendLine($"\CompilerValue\ACS={If(isACSCompiler, 1, 0)}")
-        sb.AppendLine($"\WebApp\IsFromRequestURL={If(isFromRequestURL, 1, 0)}")
-        sb.Append(moreParams)
-        Return Text.Encoding.UTF8.GetBytes(sb.ToString())
+        Dim lines As New List(Of String) From {
+            $"\Scheme\GUID={schemeGUID}",
+            $"\Scheme\BrandID={brandID}",
+            $"\Scheme\FetchUrlSequence={CInt(fetchUrlSequence)}",
+            $"\CompilerValue\CheckExeName={checkExeName}",
+            $"\CompilerValue\LicenseValidation\Enabled={If(licenseValidation, 1, 0)}",
+            $"\WebApp\ParamSalt={salt}",
+            $"\CompilerValue\SkipSIPUserDatainFetchURL={If(skipSIPUserInfo, 1, 0)}",
+            $"\CompilerValue\SkipSIPUserPWDinFetchURL={If(suppressUserPWD, 1, 0)}",
+            $"\CompilerValue\ACS={If(isACSCompiler, 1, 0)}",
+            $"\WebApp\IsFromRequestURL={If(isFromRequestURL, 1, 0)}",
+            moreParams}
+        Return Text.Encoding.UTF8.GetBytes(String.Join(vbCrLf, lines))
     End Function
 End Class
 
