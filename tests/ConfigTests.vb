@@ -19,7 +19,7 @@ Public Class ConfigTests
         Assert.True(Config.SaveConfig(saved))
 
         Dim xml As New System.Xml.XmlDocument
-        xml.Load(configPath)
+        xml.LoadXml(IO.File.ReadAllText(configPath))
         Assert.Equal("NinjaAutoprov", xml.DocumentElement.Name)
         Assert.Equal("120", xml.DocumentElement("PollCounterTimer").InnerText)
         Assert.Same(saved, Config.GetConfig(False, 0))

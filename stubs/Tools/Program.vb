@@ -17,7 +17,7 @@ Module Program
         ElseIf name.EndsWith("msiwrapperbatch.exe") Then
             ' config="path of the wrapper's XML"
             Dim config As New Xml.XmlDocument
-            config.Load(args(0).Substring(args(0).IndexOf("=") + 1))
+            config.LoadXml(IO.File.ReadAllText(args(0).Substring(args(0).IndexOf("=") + 1)))
             Dim msi = config.SelectSingleNode("//Installer/Output/@FileName").Value
             Dim exe = config.SelectSingleNode("//WrappedInstaller/Executable/@FileName").Value
             If Not IO.File.Exists(exe) Then Return Report(False, "", $"MsiWrapperBatch: executable not found: {exe}")
