@@ -4,8 +4,6 @@
 ' does nothing and returns False.
 Namespace Chilkat
 Public Class Zip
-    Implements System.IDisposable
-
     Public Property AutoTemp As Boolean
     Public Property ExeSilentProgress As Boolean
     Public Property ExeNoInterface As Boolean
@@ -38,7 +36,7 @@ Public Class Zip
         Return False
     End Function
 
-    Public Sub Dispose() Implements System.IDisposable.Dispose
+    Public Sub Dispose()
     End Sub
 End Class
 End Namespace
