@@ -26,6 +26,7 @@ Public Class SetupTests
         Dim exeBase = $"{New IO.DirectoryInfo("C:\MiveTia\Setups\" & scheme).FullName}\8.6.1___8.6.1.2___PhoneArch"
         IO.File.WriteAllText(exeBase & ".exe", "previous build")
         IO.File.SetLastWriteTime(exeBase & ".exe", New Date(2025, 3, 4, 5, 6, 7))
+        Host.Db("INSERT INTO ninja_files (SchemeGUID, FileName, FileBytes) VALUES (@0, 'phone.ico', @1)", scheme, New Byte() {0, 0, 1, 0})
         Dim err = "", msiCreated = False
 
         Assert.True(Build(err, {1}, template, scheme, "\CompilerValue\BrandFileName=PhoneApp" & vbCrLf & "\CompilerValue\BrandDesktop=Phone Desk", Setup.OutputSotwareType.NotSet, msiCreated), err)

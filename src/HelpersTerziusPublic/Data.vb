@@ -38,7 +38,7 @@ Public Class Data
             Dim value = row(column)
             If p.PropertyType.IsEnum Then
                 value = [Enum].ToObject(p.PropertyType, Convert.ToInt32(value))
-            ElseIf p.PropertyType IsNot GetType(Byte()) Then
+            Else
                 value = Convert.ChangeType(value, p.PropertyType)
             End If
             p.SetValue(obj, value)
