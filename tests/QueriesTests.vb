@@ -132,7 +132,16 @@ Public Class QueriesTests
     End Sub
 
     <Fact>
-    Public Sub SaveLicenseCodePhoneIDs_ReturnsFalseForAnEmptyList()
+    Public Sub SaveLicenseCodePhoneIDs_UpdatesThePhoneIDsItReadAndReturnsFalseForAnEmptyList()
+        Dim key = Common.NewGUID(16).ToUpper()
+        Queries.Licencing.SaveLicenseCode(NewLicenseCode(key), False)
+        Queries.Licencing.SaveLicenseCodePhoneIDs(New List(Of LicenseCodesPhoneID) From {New LicenseCodesPhoneID With {.LicenseKey = key, .PhoneID = "phone-a"}})
+        Dim phones = Queries.Licencing.GetLicnseCode(key).LicenseCodesPhoneIDs
+        phones(0).PhoneStatus = 2
+
+        Assert.True(Queries.Licencing.SaveLicenseCodePhoneIDs(phones))
+
+        Assert.Equal(2, Queries.Licencing.GetLicnseCode(key).LicenseCodesPhoneIDs.Single().PhoneStatus)
         Assert.False(Queries.Licencing.SaveLicenseCodePhoneIDs(New List(Of LicenseCodesPhoneID)))
     End Sub
 End Class

@@ -32,6 +32,7 @@ End Class
 ''' A row of ninja_keys_license_codes_phoneids.
 ''' </summary>
 Public Class LicenseCodesPhoneID
+    Public Property GUID As String
     Public Property LicenseKey As String
     Public Property PhoneID As String
     Public Property MD5 As String

@@ -189,6 +189,7 @@ Public Class Queries
             For Each p In phoneIDs
                 Dim fv As New List(Of HelpersTerziusPublic.SQL2.FieldValue)
 
+                fv.Add(New SQL2.FieldValue("GUID", p.GUID))
                 fv.Add(New SQL2.FieldValue("LicenseKey", p.LicenseKey))
                 fv.Add(New SQL2.FieldValue("PhoneId", p.PhoneID))
                 fv.Add(New SQL2.FieldValue("MD5", p.MD5))
