@@ -15,12 +15,8 @@ Public Class SetupTests
         Return Setup.BuildPhoneSfx(err, buffSoftware, downloadFileName, msiCreated, apr, "", template, scheme, "Phone", False, "PhoneApp", "PhoneArch", params, output, False)
     End Function
 
-    Private Shared Function Hyphenate(hex As String) As String
-        Return $"{hex.Substring(0, 8)}-{hex.Substring(8, 4)}-{hex.Substring(12, 4)}-{hex.Substring(16, 4)}-{hex.Substring(20)}"
-    End Function
-
     <Fact>
-    Public Sub BuildPhoneSfx_NotSetWritesTheMsiWrapperConfigAndKeepsAnExistingExe()
+    Public Sub BuildPhoneSfx_NotSetKeepsAnExistingExeAndReportsTheExeItCannotWrite()
         Dim scheme = Common.NewGUID(32)
         Dim template = SoftwareNEW.GetVersionInfo(SoftwareTests.NewTemplate("Setup 8.6.1 8.6.1.2.exe"))
         Dim exeBase = $"{New IO.DirectoryInfo("C:\MiveTia\Setups\" & scheme).FullName}\8.6.1___8.6.1.2___PhoneArch"
@@ -29,19 +25,13 @@ Public Class SetupTests
         Host.Db("INSERT INTO ninja_files (SchemeGUID, FileName, FileBytes) VALUES (@0, 'phone.ico', @1)", scheme, New Byte() {0, 0, 1, 0})
         Dim err = "", msiCreated = False
 
-        Assert.True(Build(err, {1}, template, scheme, "\CompilerValue\BrandFileName=PhoneApp" & vbCrLf & "\CompilerValue\BrandDesktop=Phone Desk", Setup.OutputSotwareType.NotSet, msiCreated), err)
+        ' The zip stand-in stays locked, so it writes no exe and no MSI is built from it.
+        Assert.False(Build(err, {1}, template, scheme, "\CompilerValue\BrandFileName=PhoneApp" & vbCrLf & "\CompilerValue\BrandDesktop=Phone Desk", Setup.OutputSotwareType.NotSet, msiCreated))
 
-        Assert.True(msiCreated)
+        Assert.Equal("Cannot write the setup exe!", err)
+        Assert.False(msiCreated)
+        Assert.False(IO.File.Exists(exeBase & ".xml"))
         Assert.Equal("previous build", IO.File.ReadAllText(exeBase & "_20250304050607.exe"))
-        Dim wrapper As New System.Xml.XmlDocument
-        wrapper.LoadXml(IO.File.ReadAllText(exeBase & ".xml"))
-        Dim appId = Hyphenate(scheme)
-        Dim md5 = BitConverter.ToString(Security.Cryptography.MD5.Create().ComputeHash(Text.Encoding.UTF8.GetBytes(appId))).Replace("-", "")
-        Assert.Equal($"{{{Hyphenate(md5)}}}", wrapper.SelectSingleNode("//UpgradeCode/@Value").Value)
-        Assert.Equal("Phone Desk 8.6.1", wrapper.SelectSingleNode("//ProductName/@Value").Value)
-        Assert.Equal($"{appId}_is1", wrapper.SelectSingleNode("//ApplicationId/@Value").Value)
-        Assert.Equal(exeBase & ".exe", wrapper.SelectSingleNode("//Executable/@FileName").Value)
-        Assert.Equal(exeBase & ".msi", wrapper.SelectSingleNode("//Output/@FileName").Value)
     End Sub
 
     <Fact>

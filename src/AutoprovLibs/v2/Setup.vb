@@ -276,7 +276,7 @@ Public Class Setup
           downloadFileName = exeFileName
 
           ' A new random folder per call keeps concurrent builds of the same archive name apart.
-          ' It is removed at the end of the Try block.
+          ' It is removed when the Try block ends, whether or not it failed.
           Dim pathSfxTempFolder As String = IO.Path.Combine(softwareFolderPath, "Temp\", HelpersObnorelPublic.Common.NewGUID(16))
           Dim pathSfxDownload As String = IO.Path.Combine(pathSfxTempFolder, downloadFileName)
 
@@ -316,10 +316,10 @@ Public Class Setup
 
             End If
 
-            HelpersObnorelPublic.InOut.DeleteDirectory(pathSfxTempFolder)
-
           Catch ex As Exception
             err = ex.Message
+          Finally
+            HelpersObnorelPublic.InOut.DeleteDirectory(pathSfxTempFolder)
           End Try
 
         Else
@@ -364,7 +364,7 @@ Public Class Setup
 
             End If
 
-            zip.WriteExe(exeFilePath)
+            If Not zip.WriteExe(exeFilePath) Then err = "Cannot write the setup exe!"
             zip.Dispose()
 
             Call PatchSoftwareInfo(exeFilePath, softwareTemplateFileInfo.ProductVersion, softwareTemplateFileInfo.BuildNumber, brandProductDesktopIcon, brandProductDesktopIcon, brandProductDesktopIcon)
@@ -373,7 +373,8 @@ Public Class Setup
               SignSoftware(exeFilePath)
             End If
 
-            If Not softwareTemplateFileInfo.SoftwareVersionInt < 8005000 Then
+            ' No MSI is built without the exe; BuildMSI would clear err once its wrapper starts.
+            If err = "" AndAlso Not softwareTemplateFileInfo.SoftwareVersionInt < 8005000 Then
               Dim _msiPath As String = ""
               msiCreated = BuildMSI(err, _msiPath, exeFilePath, paramAppID, _VERSION, params, doSignSoftware)
             End If
