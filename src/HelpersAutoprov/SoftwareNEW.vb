@@ -144,8 +144,8 @@ Public Class SoftwareNEW
                 ' With no backslash, LastIndexOf gives -1 and the whole path becomes the name.
                 r.FileName = filePath.Substring(filePath.LastIndexOf("\") + 1)
                 r.FilePath = filePath
-                r.ProductVersion = versionInfo.ProductVersion.Trim
-                r.BuildNumber = versionInfo.FileVersion.Trim
+                r.ProductVersion = If(versionInfo.ProductVersion, "").Trim
+                r.BuildNumber = If(versionInfo.FileVersion, "").Trim
                 ' Same encoding as SoftwareVersionToInteger, so values from the two can be
                 ' compared.
                 r.SoftwareVersionInt = (versionInfo.FileMajorPart * 1000000) + (versionInfo.FileMinorPart * 1000) + versionInfo.FileBuildPart
