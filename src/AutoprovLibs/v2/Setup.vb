@@ -173,11 +173,11 @@ Public Class Setup
         If icoFile Is Nothing Then
           ' The fallback icon path comes from the current HTTP request, so this branch needs
           ' HttpContext.Current.
-          Dim virtual_folders As String = System.Web.HttpContext.Current.Request.PhysicalApplicationPath
+          Dim physicalApplicationPath As String = System.Web.HttpContext.Current.Request.PhysicalApplicationPath
           Dim icoFileName As String = "VelmeMex.ico"
 
 
-          icoFilePath = IO.Path.Combine(virtual_folders, "App_Data\", icoFileName)
+          icoFilePath = IO.Path.Combine(physicalApplicationPath, "App_Data\", icoFileName)
           Dim icoBuff As Byte() = HelpersObnorelPublic.InOut.FileToByteArray("", icoFilePath)
 
           If icoBuff IsNot Nothing AndAlso icoBuff.Length > 0 Then
@@ -208,7 +208,7 @@ Public Class Setup
         End With
 
         ' 2016.5.31 : added for beta version
-        Dim soft85 As Boolean = (softwareTemplateFileInfo.SoftwareVersionInt < 8005000)
+        Dim belowVersion85 As Boolean = (softwareTemplateFileInfo.SoftwareVersionInt < 8005000)
         Dim sbRunParams As New System.Text.StringBuilder
         ' Params with ForNonBrand always pass; brand-only params pass only when isBrand. Empty
         ' values are never written. Example output: /Dir="C:\App".
@@ -216,7 +216,7 @@ Public Class Setup
           If param.Value > "" Then
             ' INI params go on the command line only for templates below the INI threshold;
             ' otherwise they already sit in setup.ini.
-            If (Not param.ForIniFile) Or (param.ForIniFile And soft85) Then
+            If (Not param.ForIniFile) Or (param.ForIniFile And belowVersion85) Then
               sbRunParams.AppendFormat(" /{0}=""{1}""", param.ParamShort, param.Value)
             End If
           End If
@@ -251,12 +251,12 @@ Public Class Setup
         ' builds. They are appended here explicitly, with keys reduced to the text after the last
         ' backslash.
         If Not isBrand And compilerBrandFileName > "" Then
-          Dim bKey As String = "\CompilerValue\AppIDBrand"
-          Dim bValue As String = "\CompilerValue\BrandMutex"
-          If bKey > "" AndAlso bKey.IndexOf("\") > -1 Then bKey = bKey.Substring(bKey.LastIndexOf("\") + 1)
-          If bValue > "" AndAlso bValue.IndexOf("\") > -1 Then bValue = bValue.Substring(bValue.LastIndexOf("\") + 1)
-          sbRunParams.AppendFormat(" /{0}=""{1}""", bKey, AppId)
-          sbRunParams.AppendFormat(" /{0}=""{1}""", bValue, schemeGUID)
+          Dim appIdKey As String = "\CompilerValue\AppIDBrand"
+          Dim mutexKey As String = "\CompilerValue\BrandMutex"
+          If appIdKey > "" AndAlso appIdKey.IndexOf("\") > -1 Then appIdKey = appIdKey.Substring(appIdKey.LastIndexOf("\") + 1)
+          If mutexKey > "" AndAlso mutexKey.IndexOf("\") > -1 Then mutexKey = mutexKey.Substring(mutexKey.LastIndexOf("\") + 1)
+          sbRunParams.AppendFormat(" /{0}=""{1}""", appIdKey, AppId)
+          sbRunParams.AppendFormat(" /{0}=""{1}""", mutexKey, schemeGUID)
         End If
 
         If sbRunParams.Length > 0 Then
@@ -266,7 +266,7 @@ Public Class Setup
         ' 2016.5.31 : added for beta version
         Dim brandProductDesktopIcon As String = compilerParams.Find(Function(x) x.ParamLong = "\CompilerValue\BrandDesktop").Value
 
-        Dim _VERSION As String = String.Format("{0} {1}", brandProductDesktopIcon, softwareTemplateFileInfo.ProductVersion)
+        Dim msiProductName As String = String.Format("{0} {1}", brandProductDesktopIcon, softwareTemplateFileInfo.ProductVersion)
 
 
         ' Any set type, including ZIP, writes an sfx into a fresh temp folder. Only EXE and MSI
@@ -307,7 +307,7 @@ Public Class Setup
                 err = "Cannot create MSI pack for versions below 8.5.0...!"
               Else
                 Dim _msiPath As String = ""
-                msiCreated = BuildMSI(err, _msiPath, pathSfxDownload, paramAppID, _VERSION, params, doSignSoftware)
+                msiCreated = BuildMSI(err, _msiPath, pathSfxDownload, paramAppID, msiProductName, params, doSignSoftware)
 
                 ' The download name switches to the .msi name as soon as BuildMSI is called.
                 downloadFileName = msiFileName
@@ -376,7 +376,7 @@ Public Class Setup
             ' No MSI is built without the exe; BuildMSI would clear err once its wrapper starts.
             If err = "" AndAlso Not softwareTemplateFileInfo.SoftwareVersionInt < 8005000 Then
               Dim _msiPath As String = ""
-              msiCreated = BuildMSI(err, _msiPath, exeFilePath, paramAppID, _VERSION, params, doSignSoftware)
+              msiCreated = BuildMSI(err, _msiPath, exeFilePath, paramAppID, msiProductName, params, doSignSoftware)
             End If
 
           End If
@@ -502,11 +502,11 @@ Public Class Setup
     Dim _unInstall As Xml.XmlNode = HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(xd, _wrappedInstaller, "Uninstall", "")
     Dim _uninst_arguments As Xml.XmlNode = HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(xd, _unInstall, "Arguments", New HelpersObnorelPublic.XML.XmlBuilder.XmlNodeAttribute("Value", ""), "")
     ' Every uninstall UI level passes /verysilent to the wrapped setup.
-    Dim unsillentTypeAttrib As New HelpersObnorelPublic.XML.XmlBuilder.XmlNodeAttribute("Value", "-ap ""/verysilent""")
-    HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(xd, _uninst_arguments, "UILevelNone", unsillentTypeAttrib, "")
-    HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(xd, _uninst_arguments, "UILevelBasic", unsillentTypeAttrib, "")
-    HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(xd, _uninst_arguments, "UILevelReduced", unsillentTypeAttrib, "")
-    HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(xd, _uninst_arguments, "UILevelFull", unsillentTypeAttrib, "")
+    Dim verySilentAttrib As New HelpersObnorelPublic.XML.XmlBuilder.XmlNodeAttribute("Value", "-ap ""/verysilent""")
+    HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(xd, _uninst_arguments, "UILevelNone", verySilentAttrib, "")
+    HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(xd, _uninst_arguments, "UILevelBasic", verySilentAttrib, "")
+    HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(xd, _uninst_arguments, "UILevelReduced", verySilentAttrib, "")
+    HelpersObnorelPublic.XML.XmlBuilder.XmlAppendNode(xd, _uninst_arguments, "UILevelFull", verySilentAttrib, "")
 
     xd.Save(xmlFilePath)
 
@@ -598,12 +598,12 @@ Public Class Setup
 
     Dim certificatePath As String = IO.Path.Combine("C:\MiveTia\", "codesigning.pfx")
     Dim certificatePathsigtool As String = ""
-    Dim doDeleteCertificate As Boolean = False
+    Dim keepCertificate As Boolean = False
     ' A certificate found on disk is kept. One written from the embedded resource gets a random
     ' name and is deleted after signing.
     If (New IO.FileInfo(certificatePath).Exists) Then
       certificatePathsigtool = certificatePath
-      doDeleteCertificate = True
+      keepCertificate = True
     Else
       Dim certBuff As Byte() = Resources.GetFile("signtool_certificate", True, PelvoLix.BufferCryptType.bctBlowFish)
       Dim certPath As String = IO.Path.Combine("C:\MiveTia\", HelpersObnorelPublic.Common.NewGUID(16))
@@ -624,7 +624,7 @@ Public Class Setup
     Dim signResult As String = ""
     ' The signing result is only logged; a failed signature does not stop the build.
     ExecuteCMD(pathSigntoolCmd, paramSigntoolCmd, signResult)
-    If doDeleteCertificate = False Then
+    If keepCertificate = False Then
       Dim success As Boolean = HelpersObnorelPublic.InOut.DeleteFile(certificatePathsigtool)
     End If
 
@@ -651,17 +651,17 @@ Public Class Setup
 
       ' Standard output is read to the end before WaitForExit, so the process cannot block on a
       ' full output pipe.
-      Dim _pSR As IO.StreamReader = pProcess.StandardOutput
-      Dim SR As String = _pSR.ReadToEnd
-      _pSR.Dispose()
+      Dim outputReader As IO.StreamReader = pProcess.StandardOutput
+      Dim processOutput As String = outputReader.ReadToEnd
+      outputReader.Dispose()
 
-      _pSR.Close()
+      outputReader.Close()
       pProcess.WaitForExit()
 
       pProcess.Dispose()
       pProcess.Close()
 
-      outMessage = String.Format("Process started: {0}, process response: {1}", returned.ToString.ToLower, SR)
+      outMessage = String.Format("Process started: {0}, process response: {1}", returned.ToString.ToLower, processOutput)
     Catch ex As Exception
       outMessage = ex.Message
     End Try
