@@ -82,9 +82,7 @@ Public Class Queries
 
         Public Shared Function GetGroupParams(groupGUID As String) As String
             Dim whereS As String = $"active=1 AND Deleted=0 AND GUID='{SqlValue(groupGUID)}'"
-            Dim paramsString = CStr(SQL2.SELECT_SCALAR_FROM_TABLE(dbt.Groups, "Params", whereS, GetType(String)))
-
-            Return paramsString
+            Return CStr(SQL2.SELECT_SCALAR_FROM_TABLE(dbt.Groups, "Params", whereS, GetType(String)))
         End Function
 
         Public Shared Function GetParams(schemeGUID As String, lcid As String, paramsType As AutoprovConsts.ParamsTypes, messageType As AutoprovConsts.MessageTypes) As String
@@ -109,7 +107,7 @@ Public Class Queries
             ' type without its own text falls back to the GlobalError text. That nested call
             ' cannot fall back again, so at most one extra query runs.
             If params = "" And paramsType = AutoprovConsts.ParamsTypes.ErrorParams And Not messageType = AutoprovConsts.MessageTypes.GlobalError Then
-                params = GetParams("", CStr(0), AutoprovConsts.ParamsTypes.ErrorParams, AutoprovConsts.MessageTypes.GlobalError)
+                params = GetParams("", "0", AutoprovConsts.ParamsTypes.ErrorParams, AutoprovConsts.MessageTypes.GlobalError)
             End If
 
             Return params

@@ -107,17 +107,10 @@ Public Class Setup
 
         SetCompilerParamsValues(compilerParams, params)
 
-        Dim AppId_section_1 As String = schemeGUID.Substring(0, 8)
-        Dim AppId_section_2 As String = schemeGUID.Substring(8, 4)
-        Dim AppId_section_3 As String = schemeGUID.Substring(12, 4)
-        Dim AppId_section_4 As String = schemeGUID.Substring(16, 4)
-        Dim AppId_section_5 As String = schemeGUID.Substring(20, 12)
-        Dim AppIds As String() = {AppId_section_1, AppId_section_2, AppId_section_3, AppId_section_4, AppId_section_5}
-
         ' schemeGUID must be at least 32 characters with no hyphens. The 32 characters are split
         ' 8-4-4-4-12, as in a GUID. A shorter value makes Substring throw
         ' ArgumentOutOfRangeException.
-        Dim AppId As String = String.Format("{{{{{0}-{1}-{2}-{3}-{4}}}", AppIds)
+        Dim AppId As String = String.Format("{{{{{0}-{1}-{2}-{3}-{4}}}", schemeGUID.Substring(0, 8), schemeGUID.Substring(8, 4), schemeGUID.Substring(12, 4), schemeGUID.Substring(16, 4), schemeGUID.Substring(20, 12))
 
         ' BrandFileName is always in the list, so Find never returns Nothing here. An empty or
         ' missing value compares as not greater than "".
@@ -564,7 +557,6 @@ Public Class Setup
     ' command line.
     Dim params As String = String.Format(_CMD, filePath, versionInformation, productVersionInformation, langID, copyright, Replace(productName, """", ""), Replace(description, """", ""), company, Replace(title, """", ""))
 
-    Dim cmdResult As String = ""
     Try
       Dim pProcess As System.Diagnostics.Process
       pProcess = New System.Diagnostics.Process()
@@ -576,7 +568,7 @@ Public Class Setup
       processStartInfo.RedirectStandardOutput = True
       processStartInfo.RedirectStandardError = True
       pProcess.StartInfo = processStartInfo
-      Dim returned As Boolean = pProcess.Start
+      pProcess.Start()
 
       pProcess.WaitForExit()
 
@@ -585,9 +577,8 @@ Public Class Setup
 
 
     Catch ex As Exception
-      cmdResult = ex.Message
       If Config.GetConfig(False, 0).LogSoftwarePatchInfo Then
-        HelpersAutoprov.Log.SoftwarePatchVersion(cmdResult)
+        HelpersAutoprov.Log.SoftwarePatchVersion(ex.Message)
       End If
     End Try
 
@@ -625,7 +616,7 @@ Public Class Setup
     ' The signing result is only logged; a failed signature does not stop the build.
     ExecuteCMD(pathSigntoolCmd, paramSigntoolCmd, signResult)
     If keepCertificate = False Then
-      Dim success As Boolean = HelpersObnorelPublic.InOut.DeleteFile(certificatePathsigtool)
+      HelpersObnorelPublic.InOut.DeleteFile(certificatePathsigtool)
     End If
 
     If Config.GetConfig(False, 0).LogSoftwareSign Then
