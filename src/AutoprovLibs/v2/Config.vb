@@ -79,12 +79,12 @@ Public Class Config
             ' The backup path replaces everything from the last dot, so
             ' C:\NinjaAutoprovAppData\config.ini becomes C:\NinjaAutoprovAppData\config.bkp.ini.
             ' The path must contain a dot.
-            Dim configFileInfoBackup = $"{configFilePath.Substring(0, configFilePath.LastIndexOf("."))}.bkp.ini"
+            Dim backupFilePath = $"{configFilePath.Substring(0, configFilePath.LastIndexOf("."))}.bkp.ini"
 
             ' The backup is only written when none exists yet, so it keeps the first copy taken
             ' and later saves never reach it.
-            If Not New IO.FileInfo(configFileInfoBackup).Exists Then
-                IO.File.Copy(configFilePath, configFileInfoBackup, True)
+            If Not New IO.FileInfo(backupFilePath).Exists Then
+                IO.File.Copy(configFilePath, backupFilePath, True)
             End If
         End If
 
